@@ -414,4 +414,85 @@ Module Module1
         xmlSig.LoadXml(CType(Signature.Item(0), XmlElement))
         Return xmlSig.CheckSignature(Algorithm)
     End Function
+
+    ''' <summary>
+    ''' The text's hash by the named algorithm, such as "SHA256", as upper-case hexadecimal, or as
+    ''' Base64 when bBase64 is set.
+    ''' </summary>
+    Function myHasher(ByVal sText As String, ByVal bBase64 As Boolean, ByVal sAlgorithm As String) As String
+        Using oHash As HashAlgorithm = HashAlgorithm.Create(sAlgorithm)
+            Dim bHash() As Byte = oHash.ComputeHash(Encoding.UTF8.GetBytes(sText))
+            If bBase64 Then Return Convert.ToBase64String(bHash)
+            Return BitConverter.ToString(bHash).Replace("-", "")
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' This machine's ID, the same in every run and process on it: a hash of its name, operating
+    ''' system and processor count, in dash-joined groups.
+    ''' </summary>
+    Function generateMachineID() As String
+        Return New Guid(myHasher(Environment.MachineName & Environment.OSVersion.Platform.ToString & Environment.ProcessorCount, False, "SHA256").Substring(0, 32)).ToString.ToUpper
+    End Function
+
+    Private Function checkConnection() As Boolean
+        Return System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable()
+    End Function
+
+    ''' <summary>
+    ''' Nothing when the system's proxy does not stand between this machine and the activation
+    ''' address; else "proxy address,AUTHENTICATE" when a request through it is answered 407, or
+    ''' "proxy address,DEFAULT" for the default credentials.
+    ''' </summary>
+    Private Function checkProxyServer() As String
+        Dim uActivation As New Uri("http://activation.example/")
+        Dim oProxy As System.Net.IWebProxy = System.Net.WebRequest.GetSystemWebProxy()
+        If oProxy.IsBypassed(uActivation) Then Return Nothing
+
+        Dim sProxy As String = oProxy.GetProxy(uActivation).ToString
+        Try
+            Dim oRequest As System.Net.WebRequest = System.Net.WebRequest.Create(uActivation)
+            oRequest.Proxy = oProxy
+            oRequest.Method = "HEAD"
+            oRequest.GetResponse().Close()
+        Catch ex As System.Net.WebException
+            Dim oResponse As System.Net.HttpWebResponse = TryCast(ex.Response, System.Net.HttpWebResponse)
+            If oResponse IsNot Nothing AndAlso oResponse.StatusCode = System.Net.HttpStatusCode.ProxyAuthenticationRequired Then
+                Return sProxy & ",AUTHENTICATE"
+            End If
+        End Try
+        Return sProxy & ",DEFAULT"
+    End Function
+
+    ''' <summary>
+    ''' Sends the request through the system's proxy and returns the response's text; sData, when
+    ''' given, is sent as a form body. With sProxyMode AUTHENTICATE the proxy gets sUser and sPass,
+    ''' with another mode the default credentials. A failure throws.
+    ''' </summary>
+    Private Function getWebRequest(ByVal sUrl As String, ByVal bKeepAlive As Boolean, ByVal sMethod As String, ByVal sData As String, ByVal sUserAgent As String, ByVal sUser As String, ByVal sPass As String, ByVal sProxyMode As String) As String
+        Dim oRequest As System.Net.HttpWebRequest = System.Net.WebRequest.Create(sUrl)
+        oRequest.KeepAlive = bKeepAlive
+        oRequest.Method = sMethod
+        oRequest.UserAgent = sUserAgent
+        oRequest.Proxy = System.Net.WebRequest.GetSystemWebProxy()
+        If sProxyMode = "AUTHENTICATE" Then
+            oRequest.Proxy.Credentials = New System.Net.NetworkCredential(sUser, sPass)
+        ElseIf sProxyMode IsNot Nothing Then
+            oRequest.Proxy.Credentials = System.Net.CredentialCache.DefaultCredentials
+        End If
+
+        If sData IsNot Nothing Then
+            Dim bData() As Byte = Encoding.UTF8.GetBytes(sData)
+            oRequest.ContentType = "application/x-www-form-urlencoded"
+            Using oStream As Stream = oRequest.GetRequestStream()
+                oStream.Write(bData, 0, bData.Length)
+            End Using
+        End If
+
+        Using oResponse As System.Net.WebResponse = oRequest.GetResponse()
+            Using oReader As New StreamReader(oResponse.GetResponseStream())
+                Return oReader.ReadToEnd()
+            End Using
+        End Using
+    End Function
 End Module

@@ -221,6 +221,17 @@ Public Class connect
     End Sub
 
     ''' <summary>
+    ''' The installed Excel's version as Windows keeps it, such as "Excel.Application.16".
+    ''' </summary>
+    Private Function getExcelVersion() As String
+        Return Registry.ClassesRoot.OpenSubKey("Excel.Application\CurVer").GetValue("")
+    End Function
+
+    Private Function getOSarchitecture() As Integer
+        Return If(Environment.Is64BitOperatingSystem, 64, 32)
+    End Function
+
+    ''' <summary>
     ''' Only settings whose LicType is "Trial" are checked; any other licence type returns True at
     ''' once.
     ''' </summary>
