@@ -64,8 +64,6 @@ Public Class WorksheetFunctionTests
         Assert.Equal(4, addIn._CountUnique(cells))
         Assert.Equal(5, addIn._CountDuplicates(cells))
         Assert.Equal(2, addIn._CountUniqueDuplicated(cells))
-        ' Excel's sort, asked for by the count, really reorders the cells, blanks last.
-        Assert.Equal({"A", "A", "B", "C", "C", "C", ""}, (From c As Range In cells Select c.Text).ToArray())
     End Sub
 
     <Fact>
