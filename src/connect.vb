@@ -178,14 +178,15 @@ Public Class connect
         sMSversion = sMSversion.Substring(sMSversion.LastIndexOf(".") + 1) & ".0"
 
         Dim key As Microsoft.Win32.RegistryKey
-        ' On 64-bit Windows, an InstallRoot key found in the native HKLM view selects the plain
-        ' HKCU path; otherwise the Wow6432Node path under HKCU is used. CreateSubKey opens the
-        ' key, or creates it when it is absent.
+        ' On 64-bit Windows, Excel reads the same HKCU path whether or not an InstallRoot key is
+        ' found in the native HKLM view. CreateSubKey opens the key, or creates it when it is
+        ' absent.
         If getOSarchitecture() = 64 Then
             key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Office\" & sMSversion & "\Excel\InstallRoot", False)
             If key Is Nothing Then
-                key = Registry.CurrentUser.CreateSubKey("SOFTWARE\Wow6432Node\Microsoft\Office\" & sMSversion & "\Excel\Options\", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                key = Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & sMSversion & "\Excel\Options\", RegistryKeyPermissionCheck.ReadWriteSubTree)
             Else
+                key.Close()
                 key = Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\" & sMSversion & "\Excel\Options\", RegistryKeyPermissionCheck.ReadWriteSubTree)
             End If
         Else
@@ -203,6 +204,7 @@ Public Class connect
                 ' If any OPEN entry already loads this ProgID, the sub leaves without writing or
                 ' asking for a restart.
                 If key.GetValue(valName).contains("xCELLcolor.connect") Then
+                    key.Close()
                     Exit Sub
                 End If
             End If
@@ -216,6 +218,7 @@ Public Class connect
             openNum += 1
             key.SetValue("OPEN" & openNum.ToString, "/A ""xCELLcolor.connect""", Microsoft.Win32.RegistryValueKind.String)
         End If
+        key.Close()
 
         MsgBox("To complete installation you will need to restart Microsoft Office Excel.", MsgBoxStyle.OkOnly, "xCELLcolor: Please restart Excel")
     End Sub
@@ -370,13 +373,8 @@ Public Class connect
         ' gives -1.
         Dim sKey As String
 
-        '-------------------------------------------------------
-        'Sort the Array so we count in order
-
-        RangeToCheck.Sort(RangeToCheck)
-
-        ' Sorting reorders the cells on the worksheet itself; the dictionary counts below give the
-        ' same totals in any order.
+        ' The cells are counted where they stand: a worksheet function may not reorder them, and
+        ' the dictionary counts below give the same totals in any order.
         Dim iReturn As Integer
         Dim dDict As New Dictionary(Of String, Integer)
 
@@ -590,9 +588,7 @@ Public Class connect
     Private Function SumByConditionalColor(ByVal ConditionalRangeToSum As Excel.Range, ByVal ColorToMatch As Excel.Range, ByVal bIsFont As Boolean, Optional ByVal iColorIndex As Integer = -1) As Double
 
         Try
-            ' Declared once outside both loops, so a condition whose Type is not xlCellValue
-            ' reuses the most recent cell-value result, which is False until one has been
-            ' evaluated.
+            ' A condition whose Type is not xlCellValue is not evaluated and counts as not met.
             Dim bConditionalValue As Boolean = False
             Dim dValue As Double = 0
 
@@ -603,6 +599,8 @@ Public Class connect
                     For Each fmtCell As Excel.FormatCondition In rngCell.FormatConditions
                         If fmtCell.Type = Excel.XlFormatConditionType.xlCellValue Then
                             bConditionalValue = getConditionalValue(fmtCell, rngCell)
+                        Else
+                            bConditionalValue = False
                         End If
 
                         If bConditionalValue Then
@@ -639,12 +637,12 @@ Public Class connect
                 End If
             Next
 
-            ' Any exception, including a Formula1 that getConditionalValue cannot parse, makes the
-            ' whole sum 0 rather than a partial total.
             Return dValue
 
         Catch ex As Exception
-            Return 0
+            ' Any exception, including a Formula1 that getConditionalValue cannot parse, goes on to
+            ' the worksheet function, so the cell shows an error rather than a partial total or 0.
+            Throw
 
         End Try
 
@@ -665,6 +663,8 @@ Public Class connect
                     For Each fmtCell As Excel.FormatCondition In rngCell.FormatConditions
                         If fmtCell.Type = Excel.XlFormatConditionType.xlCellValue Then
                             bConditionalValue = getConditionalValue(fmtCell, rngCell)
+                        Else
+                            bConditionalValue = False
                         End If
 
                         If bConditionalValue Then
@@ -699,15 +699,15 @@ Public Class connect
             Return dValue
 
         Catch ex As Exception
-            ' As with the sum, any failure gives 0 for the whole range.
-            Return 0
+            ' As with the sum, any failure goes on to the worksheet function.
+            Throw
 
         End Try
 
     End Function
     ''' <summary>
-    ''' The bound is taken from the text after the first "=" in the formula and converted with CInt.
-    ''' For example, "=5" gives 5, and "=2.5" rounds to 2 under banker's rounding.
+    ''' The bound is taken from the text after the first "=" in the formula and converted with CDbl.
+    ''' For example, "=5" gives 5, and "=2.5" gives 2.5.
     ''' </summary>
     Private Function getConditionalValue(ByVal oFC As Excel.FormatCondition, ByVal rng As Excel.Range) As Boolean
 
@@ -723,7 +723,7 @@ Public Class connect
         Dim bValue As Boolean = False
 
         ' A formula with no "=" has no element 1 after Split, and a non-numeric bound such as a
-        ' cell reference makes CInt throw; both exceptions go back to the caller's Try.
+        ' cell reference makes CDbl throw; both exceptions go back to the caller's Try.
         Dim sCondition1, sCondition2 As String
         sCondition1 = String.Empty
         sCondition2 = String.Empty
@@ -731,39 +731,39 @@ Public Class connect
         Select Case oFC.Operator
             Case Excel.XlFormatConditionOperator.xlEqual
                 sCondition1 = Split(oFC.Formula1, "=")(1)
-                bValue = rng.Value = CInt(sCondition1)
+                bValue = rng.Value = CDbl(sCondition1)
 
             Case Excel.XlFormatConditionOperator.xlNotEqual
                 sCondition1 = Split(oFC.Formula1, "=")(1)
-                bValue = rng.Value <> CInt(sCondition1)
+                bValue = rng.Value <> CDbl(sCondition1)
 
             Case Excel.XlFormatConditionOperator.xlGreater
                 sCondition1 = Split(oFC.Formula1, "=")(1)
-                bValue = rng.Value > CInt(sCondition1)
+                bValue = rng.Value > CDbl(sCondition1)
 
             Case Excel.XlFormatConditionOperator.xlGreaterEqual
                 sCondition1 = Split(oFC.Formula1, "=")(1)
-                bValue = rng.Value >= CInt(sCondition1)
+                bValue = rng.Value >= CDbl(sCondition1)
 
             Case Excel.XlFormatConditionOperator.xlLess
                 sCondition1 = Split(oFC.Formula1, "=")(1)
-                bValue = rng.Value < CInt(sCondition1)
+                bValue = rng.Value < CDbl(sCondition1)
 
             Case Excel.XlFormatConditionOperator.xlLessEqual
                 sCondition1 = Split(oFC.Formula1, "=")(1)
-                bValue = rng.Value <= CInt(sCondition1)
+                bValue = rng.Value <= CDbl(sCondition1)
 
             ' Between includes both bounds: with bounds 1 and 10, the values 1 and 10 both pass.
             Case Excel.XlFormatConditionOperator.xlBetween
                 sCondition1 = Split(oFC.Formula1, "=")(1)
                 sCondition2 = Split(oFC.Formula2, "=")(1)
-                bValue = rng.Value >= CInt(sCondition1) And rng.Value <= CInt(sCondition2)
+                bValue = rng.Value >= CDbl(sCondition1) And rng.Value <= CDbl(sCondition2)
 
             ' Not-between is strict: with bounds 1 and 10, only values below 1 or above 10 pass.
             Case Excel.XlFormatConditionOperator.xlNotBetween
                 sCondition1 = Split(oFC.Formula1, "=")(1)
                 sCondition2 = Split(oFC.Formula2, "=")(1)
-                bValue = rng.Value < CInt(sCondition1) Or rng.Value > CInt(sCondition2)
+                bValue = rng.Value < CDbl(sCondition1) Or rng.Value > CDbl(sCondition2)
 
         End Select
 
@@ -797,6 +797,8 @@ Public Class connect
                     For Each fmtCell As Excel.FormatCondition In rngCell.FormatConditions
                         If fmtCell.Type = Excel.XlFormatConditionType.xlCellValue Then
                             bConditionalValue = getConditionalValue(fmtCell, rngCell)
+                        Else
+                            bConditionalValue = False
                         End If
 
                         If bConditionalValue Then

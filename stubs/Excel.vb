@@ -5,6 +5,7 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlFormatConditionType
         xlCellValue
+        xlExpression
     End Enum
 
     Public Enum XlFormatConditionOperator
@@ -179,39 +180,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return members(0).cellFormatConditions
             End Get
         End Property
-
-        ''' <summary>
-        ''' Reorders the cells' contents ascending by value, as Excel does when the range is its own
-        ''' key: numbers, then text ignoring case, then logical values, with blanks last. Fills,
-        ''' fonts and format conditions stay where they are.
-        ''' </summary>
-        Public Sub Sort(ByVal Key1 As Object)
-            Dim contents = members.Select(Function(c) New With {c.cellValue, c.cellText}).
-                OrderBy(Function(c) SortGroup(c.cellValue)).
-                ThenBy(Function(c) SortKey(c.cellValue)).ToList()
-            For i As Integer = 0 To members.Count - 1
-                members(i).cellValue = contents(i).cellValue
-                members(i).cellText = contents(i).cellText
-            Next
-        End Sub
-
-        Private Shared Function SortGroup(ByVal value As Object) As Integer
-            If value Is Nothing Then Return 3
-            If TypeOf value Is String Then Return 1
-            If TypeOf value Is Boolean Then Return 2
-            Return 0
-        End Function
-
-        Private Shared Function SortKey(ByVal value As Object) As Object
-            Select Case SortGroup(value)
-                Case 0
-                    Return Convert.ToDouble(value)
-                Case 1
-                    Return DirectCast(value, String).ToUpperInvariant()
-                Case Else
-                    Return value
-            End Select
-        End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return members.GetEnumerator()

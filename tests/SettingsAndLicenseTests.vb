@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Xml
 Imports System.Xml
+Imports Microsoft.Win32
 Imports xCELLcolor
 
 ''' <summary>
@@ -38,6 +39,22 @@ Public Class SettingsAndLicenseTests
         doc.Save(file)
         Return file
     End Function
+
+    <Fact>
+    Public Sub OnConnection_RegistersTheFunctionsThenDisconnectsWithoutSettings()
+        Registry.ClassesRoot.CreateSubKey("Excel.Application\CurVer").SetValue("", "Excel.Application.16")
+        ' Closes each message box (restart, [100]) as it opens.
+        Dim closer As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub() Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().ToList().ForEach(Sub(f) f.Close())
+        closer.Start()
+        Dim addIn As New connect
+        addIn.OnConnection(New Microsoft.Office.Interop.Excel.Application(), Extensibility.ext_ConnectMode.ext_cm_Startup, "xCELLcolor.connect", New Object() {})
+        closer.Stop()
+
+        Dim options As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Office\16.0\Excel\Options")
+        Assert.Contains(options.GetValueNames(), Function(n) n.StartsWith("OPEN") AndAlso options.GetValue(n).ToString().Contains("xCELLcolor.connect"))
+        Assert.Null(GetType(connect).GetProperty("applicationObject", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(addIn))
+    End Sub
 
     <Fact>
     Public Sub SettingsFile_ReadsBackWhatWasSaved()

@@ -64,6 +64,8 @@ Public Class WorksheetFunctionTests
         Assert.Equal(4, addIn._CountUnique(cells))
         Assert.Equal(5, addIn._CountDuplicates(cells))
         Assert.Equal(2, addIn._CountUniqueDuplicated(cells))
+        ' The user's cells stay where they are.
+        Assert.Equal({"C", "A", "", "C", "B", "A", "C"}, cells.Cast(Of Range)().Select(Function(c) c.Text))
     End Sub
 
     <Fact>
@@ -114,13 +116,26 @@ Public Class WorksheetFunctionTests
     End Sub
 
     <Fact>
-    Public Sub SumAndCountByConditionalColour_UnparsableFormulaGivesZeroForTheRange()
+    Public Sub SumAndCountByConditionalColour_DecimalBoundsAndOnlyCellValueConditions()
+        Dim addIn As connect = ConnectedAddIn()
+        Dim expression As Range = Cell(100)
+        expression.FormatConditions.Add(XlFormatConditionType.xlExpression, XlFormatConditionOperator.xlEqual, "=TRUE").Interior.ColorIndex = 6
+        Dim cells As New Range({Conditional(5.2, XlFormatConditionOperator.xlGreater, "=5.4"),
+                                Conditional(5.5, XlFormatConditionOperator.xlGreater, "=5.4"),
+                                expression})
+
+        Assert.Equal(5.5, addIn._SumByConditionalCellBackgroundColor(cells, Cell(Nothing), 6))
+        Assert.Equal(1.0, addIn._CountByConditionalCellBackgroundColor(cells, Cell(Nothing), 6))
+    End Sub
+
+    <Fact>
+    Public Sub SumAndCountByConditionalColour_UnparsableFormulaIsAnError()
         Dim addIn As connect = ConnectedAddIn()
         Dim cells As New Range({Conditional(7, XlFormatConditionOperator.xlEqual, "=7"),
                                 Conditional(8, XlFormatConditionOperator.xlEqual, "=A1")})
 
-        Assert.Equal(0.0, addIn._SumByConditionalCellBackgroundColor(cells, Cell(Nothing), 6))
-        Assert.Equal(0.0, addIn._CountByConditionalFontColor(cells, Cell(Nothing), 5))
+        Assert.ThrowsAny(Of Exception)(Function() addIn._SumByConditionalCellBackgroundColor(cells, Cell(Nothing), 6))
+        Assert.ThrowsAny(Of Exception)(Function() addIn._CountByConditionalFontColor(cells, Cell(Nothing), 5))
     End Sub
 
     <Fact>
