@@ -405,15 +405,15 @@ Public Class connect
 
         Next
 
-        ' iDupicateCount is the number of distinct values that occur more than once;
-        ' iDupicateTotalCount is the number of cells that hold them.
-        Dim iDupicateCount As Integer = 0
-        Dim iDupicateTotalCount As Integer = 0
+        ' iDuplicateCount is the number of distinct values that occur more than once;
+        ' iDuplicateTotalCount is the number of cells that hold them.
+        Dim iDuplicateCount As Integer = 0
+        Dim iDuplicateTotalCount As Integer = 0
         Dim kvp As KeyValuePair(Of String, Integer)
         For Each kvp In dDict
             If kvp.Value > 1 Then
-                iDupicateCount += 1
-                iDupicateTotalCount += kvp.Value
+                iDuplicateCount += 1
+                iDuplicateTotalCount += kvp.Value
             End If
         Next
 
@@ -422,15 +422,15 @@ Public Class connect
                 ' Cells minus blanks minus the surplus copies. For example, with A, A, B, C, C, C
                 ' and one blank ignored, the totals are 7 - 1 - (5 - 2) = 3. Without ignoring
                 ' blanks, the blank is its own value and the result is 4.
-                iReturn = RangeToCheck.Cells.Count - iBlankCount - (iDupicateTotalCount - iDupicateCount)
+                iReturn = RangeToCheck.Cells.Count - iBlankCount - (iDuplicateTotalCount - iDuplicateCount)
 
             Case "DUPLICATE"
                 ' For the same example this is 5, the two A cells plus the three C cells.
-                iReturn = iDupicateTotalCount
+                iReturn = iDuplicateTotalCount
 
             Case "UNIQUEDUPLICATES"
                 ' For the same example this is 2, since A and C repeat.
-                iReturn = iDupicateCount
+                iReturn = iDuplicateCount
 
             Case Else
                 iReturn = -1
