@@ -596,9 +596,9 @@ Public Class connect
 
                 ' A cell without format conditions adds nothing, whatever its own colour.
                 If rngCell.FormatConditions.Count > 0 Then
-                    For Each fmtCell As Excel.FormatCondition In rngCell.FormatConditions
-                        If fmtCell.Type = Excel.XlFormatConditionType.xlCellValue Then
-                            bConditionalValue = getConditionalValue(fmtCell, rngCell)
+                    For Each fmtCondition As Excel.FormatCondition In rngCell.FormatConditions
+                        If fmtCondition.Type = Excel.XlFormatConditionType.xlCellValue Then
+                            bConditionalValue = getConditionalValue(fmtCondition, rngCell)
                         Else
                             bConditionalValue = False
                         End If
@@ -607,7 +607,7 @@ Public Class connect
                             Select Case bIsFont
                                 Case True
                                     ' Conditions that set no font ColorIndex are passed over.
-                                    If Not fmtCell.Font.ColorIndex Is Nothing Then
+                                    If Not fmtCondition.Font.ColorIndex Is Nothing Then
                                         ' The target index is read from the matching cell's own
                                         ' static font, not from any conditional format on it.
                                         Dim lClrIdx As Long = ColorToMatch.Font.ColorIndex
@@ -615,17 +615,17 @@ Public Class connect
 
                                         ' A cell whose value meets several matching conditions is
                                         ' added once for each of them.
-                                        If fmtCell.Font.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
+                                        If fmtCondition.Font.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
                                             dValue += rngCell.Value
                                         End If
                                     End If
 
                                 Case False
-                                    If Not fmtCell.Interior.ColorIndex Is Nothing Then
+                                    If Not fmtCondition.Interior.ColorIndex Is Nothing Then
                                         Dim lClrIdx As Long = ColorToMatch.Interior.ColorIndex
                                         If iColorIndex <> -1 Then lClrIdx = iColorIndex
 
-                                        If fmtCell.Interior.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
+                                        If fmtCondition.Interior.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
                                             dValue += rngCell.Value
                                         End If
                                     End If
@@ -660,9 +660,9 @@ Public Class connect
 
             For Each rngCell As Excel.Range In ConditionalRangeToCount.Cells
                 If rngCell.FormatConditions.Count > 0 Then
-                    For Each fmtCell As Excel.FormatCondition In rngCell.FormatConditions
-                        If fmtCell.Type = Excel.XlFormatConditionType.xlCellValue Then
-                            bConditionalValue = getConditionalValue(fmtCell, rngCell)
+                    For Each fmtCondition As Excel.FormatCondition In rngCell.FormatConditions
+                        If fmtCondition.Type = Excel.XlFormatConditionType.xlCellValue Then
+                            bConditionalValue = getConditionalValue(fmtCondition, rngCell)
                         Else
                             bConditionalValue = False
                         End If
@@ -670,22 +670,22 @@ Public Class connect
                         If bConditionalValue Then
                             Select Case bIsFont
                                 Case True
-                                    If Not fmtCell.Font.ColorIndex Is Nothing Then
+                                    If Not fmtCondition.Font.ColorIndex Is Nothing Then
 
                                         Dim lClrIdx As Long = ColorToMatch.Font.ColorIndex
                                         If iColorIndex <> -1 Then lClrIdx = iColorIndex
 
-                                        If fmtCell.Font.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
+                                        If fmtCondition.Font.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
                                             dValue += 1
                                         End If
                                     End If
 
                                 Case False
-                                    If Not fmtCell.Interior.ColorIndex Is Nothing Then
+                                    If Not fmtCondition.Interior.ColorIndex Is Nothing Then
                                         Dim lClrIdx As Long = ColorToMatch.Interior.ColorIndex
                                         If iColorIndex <> -1 Then lClrIdx = iColorIndex
 
-                                        If fmtCell.Interior.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
+                                        If fmtCondition.Interior.ColorIndex = lClrIdx And IsNumeric(rngCell.Value) Then
                                             dValue += 1
                                         End If
                                     End If
@@ -794,9 +794,9 @@ Public Class connect
 
             For Each rngCell As Excel.Range In ConditionalCell.Cells
                 If rngCell.FormatConditions.Count > 0 Then
-                    For Each fmtCell As Excel.FormatCondition In rngCell.FormatConditions
-                        If fmtCell.Type = Excel.XlFormatConditionType.xlCellValue Then
-                            bConditionalValue = getConditionalValue(fmtCell, rngCell)
+                    For Each fmtCondition As Excel.FormatCondition In rngCell.FormatConditions
+                        If fmtCondition.Type = Excel.XlFormatConditionType.xlCellValue Then
+                            bConditionalValue = getConditionalValue(fmtCondition, rngCell)
                         Else
                             bConditionalValue = False
                         End If
@@ -805,23 +805,23 @@ Public Class connect
 
                             Select Case bIsFont
                                 Case True
-                                    If Not fmtCell.Font.ColorIndex Is Nothing Then
+                                    If Not fmtCondition.Font.ColorIndex Is Nothing Then
                                         ' An index outside 1 to 56 becomes -1, whose bits are all
                                         ' set, so it is reported as (255, 255, 255).
-                                        Dim iClrIndex() As Long = RGBComponentsFromRGBLong(RGBLongFromColorIndex(fmtCell.Font.ColorIndex))
+                                        Dim lClrRGB() As Long = RGBComponentsFromRGBLong(RGBLongFromColorIndex(fmtCondition.Font.ColorIndex))
                                         ' The result reads like "Font RGB Color: (r, g, b)Color
                                         ' Index: (n)", with no separator between the two parts.
-                                        sReturn = "Font RGB Color: " & "(" & iClrIndex(0) & ", " _
-                                            & iClrIndex(1) & ", " & iClrIndex(2) & ")" _
-                                            & "Color Index: " & "(" & fmtCell.Font.ColorIndex & ")"
+                                        sReturn = "Font RGB Color: " & "(" & lClrRGB(0) & ", " _
+                                            & lClrRGB(1) & ", " & lClrRGB(2) & ")" _
+                                            & "Color Index: " & "(" & fmtCondition.Font.ColorIndex & ")"
                                     End If
 
                                 Case False
-                                    If Not fmtCell.Interior.ColorIndex Is Nothing Then
-                                        Dim iClrIndex() As Long = RGBComponentsFromRGBLong(RGBLongFromColorIndex(fmtCell.Interior.ColorIndex))
-                                        sReturn = "Fill RGB Color: " & "(" & iClrIndex(0) & ", " _
-                                            & iClrIndex(1) & ", " & iClrIndex(2) & ")" _
-                                            & "Color Index: " & "(" & fmtCell.Interior.ColorIndex & ")"
+                                    If Not fmtCondition.Interior.ColorIndex Is Nothing Then
+                                        Dim lClrRGB() As Long = RGBComponentsFromRGBLong(RGBLongFromColorIndex(fmtCondition.Interior.ColorIndex))
+                                        sReturn = "Fill RGB Color: " & "(" & lClrRGB(0) & ", " _
+                                            & lClrRGB(1) & ", " & lClrRGB(2) & ")" _
+                                            & "Color Index: " & "(" & fmtCondition.Interior.ColorIndex & ")"
 
                                     End If
 
