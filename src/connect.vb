@@ -371,7 +371,6 @@ Public Class connect
         ' sType picks the result: "UNIQUE" for distinct values, "DUPLICATE" for all cells whose
         ' value repeats, "UNIQUEDUPLICATES" for the number of values that repeat; any other string
         ' gives -1.
-        Dim sKey As String
 
         ' The cells are counted where they stand: a worksheet function may not reorder them, and
         ' the dictionary counts below give the same totals in any order.
@@ -535,7 +534,7 @@ Public Class connect
         Try
             applicationObject.Volatile(bAppVolatile)
 
-            Return CDbl(SumByConditionalColor(ConditionalRangeToSum, CellColorToMatch, False, Optional_CellColorIndex))
+            Return SumByConditionalColor(ConditionalRangeToSum, CellColorToMatch, False, Optional_CellColorIndex)
 
         Catch ex As Exception
             Return CDbl("Error")
@@ -546,7 +545,7 @@ Public Class connect
         Try
             applicationObject.Volatile(bAppVolatile)
 
-            Return CDbl(SumByConditionalColor(ConditionalRangeToSum, FontColorToMatch, True, Optional_FontColorIndex))
+            Return SumByConditionalColor(ConditionalRangeToSum, FontColorToMatch, True, Optional_FontColorIndex)
 
         Catch ex As Exception
             Return CDbl("Error")
@@ -968,7 +967,7 @@ Public Class connect
     Private Function GetCustomUI(ByVal RibbonID As String) As String Implements IRibbonExtensibility.GetCustomUI
 
         Try
-            If CInt(applicationObject.Version.ToString) >= 12 Then
+            If CInt(applicationObject.Version) >= 12 Then
                 GetCustomUI = My.Resources.ribbon
             End If
 
